@@ -1,0 +1,231 @@
+Imports Microsoft.Win32
+Imports System.Runtime.InteropServices
+Public Class Form1
+
+    Public Sub New()
+        MyBase.New()
+
+        'Chiamata richiesta da Progettazione Windows Form.
+        InitializeComponent()
+
+        'Aggiungere il codice di inizializzazione dopo la chiamata a InitializeComponent
+
+    End Sub
+
+    Public Const REG_NONE As Integer = 0
+    Public Const REG_SZ As Integer = 1
+    Public Const REG_EXPAND_SZ As Integer = 2
+    Public Const REG_BINARY As Integer = 3
+    Public Const REG_DWORD As Integer = 4
+
+    Public Enum KeyDisposition
+        REG_CREATED_NEW_KEY = 1
+        REG_OPENED_EXISTING_KEY = 2
+    End Enum
+
+
+    Public Enum RootKey As UInteger
+        HKEY_CLASSES_ROOT = &H80000000UI
+        HKEY_CURRENT_USER = &H80000001UI
+        HKEY_LOCAL_MACHINE = &H80000002UI
+        HKEY_USERS = &H80000003UI
+    End Enum
+    Private Structure SIPDesc
+        Private m_clsid As String
+        Private m_name As String
+        Public ReadOnly Property Clsid() As String
+            Get
+                Return m_clsid
+            End Get
+        End Property
+        Public ReadOnly Property Name() As String
+            Get
+                Return m_name
+            End Get
+        End Property
+        Public Sub New(ByVal clsid As String, ByVal name As String)
+            m_clsid = clsid
+            m_name = name
+        End Sub
+    End Structure
+    Public Shared Sub Main()
+        Application.Run(My.Forms.Form1)
+    End Sub
+
+    Declare Function RegOpenKeyExW Lib "coredll.dll" (ByVal hKey As UInteger, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As UInteger) As Integer
+    Declare Ansi Function RegCreateKeyExW Lib "coredll" Alias "RegCreateKeyExW" (ByVal hKey As UInteger, ByVal lpSubKey As String, ByVal lpReserved As UInteger, ByVal lpClass As String, ByVal dwOptions As UInteger, ByVal samDesired As UInteger, ByVal lpSecurityAttributes As IntPtr, ByRef phkResult As UInteger, ByRef lpdwDisposition As UInteger) As Integer
+
+    'get value for a key name/value pair
+    Public Declare Function RegQueryValueExW Lib "coredll.dll" (ByVal hKey As UInteger, ByVal lpValueName As String, ByVal lpReserved As UInteger, ByRef lpType As UInteger, ByVal lpData() As Byte, ByRef lpcbData As UInteger) As Integer
+    Public Declare Function RegSetValueExW Lib "coredll.dll" (ByVal hKey As UInteger, ByVal lpValueName As String, ByVal lpReserved As UInteger, ByVal lpType As UInteger, ByVal lpData As Byte(), ByVal lpcbData As UInteger) As Integer
+    Public Declare Function RegDeleteValueW Lib "coredll.dll" (ByVal hKey As UInteger, ByVal lpValueName As String) As Integer
+    Public Declare Function RegDeleteKeyW Lib "coredll.dll" (ByVal hKey As UInteger, ByVal lpSubKey As String) As Integer
+    Public Declare Function RegCloseKey Lib "coredll.dll" (ByVal hKey As UInteger) As Integer
+    Public Declare Function RegEnumKeyEx Lib "coredll.dll" (ByVal hKey As UInteger, ByVal dwIndex As UInteger, ByVal Name As String, ByRef cbName As UInteger, ByVal dwReserved As IntPtr, ByVal [Class] As String, ByRef cbClass As UInteger, ByVal LWT As IntPtr) As Integer
+
+    'set the global IM
+    <DllImport("Coredll.dll")> Public Shared Function SipSetCurrentIM(ByVal clsid As Byte()) As Boolean
+
+    End Function
+
+    'show/hide the SIP
+    Private Declare Function SipShowIM Lib "coredll.dll" Alias "SipShowIM" (ByVal i As Integer) As Integer
+
+    Dim ce As String = ""
+    Dim res As String = ""
+    Private SIPList As ArrayList
+    Private item As New List(Of String)()
+    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+        ' Closing is refused until a keyboard is selected, because the index below is used to pick
+        ' what gets saved.
+        If ((sipbox.Text = "")) Then
+            MsgBox("Selezionare prima una Tastiera!")
+            e.Cancel = True
+            Return
+        End If
+        SipShowIM(0)
+        ' The same class name goes to both the registry and the file, so either one can restore it
+        ' on the next load.
+        Registry.SetValue("HKEY_LOCAL_MACHINE\Software\Apps", "VelnovikImSelector", item(sipbox.SelectedIndex), RegistryValueKind.String)
+        Dim percorsini As String = ("\windows\sipselector.ini")
+        ' The attributes are cleared first, so a read-only file can still be deleted before it is
+        ' rewritten.
+        If (System.IO.File.Exists(percorsini) = True) Then
+            Dim source As New IO.FileInfo(percorsini)
+            source.Attributes = IO.FileAttributes.Normal
+            source.Delete()
+        End If
+        Try
+            System.IO.File.Delete(percorsini)
+        Catch ex As Exception
+        End Try
+        Dim writer As New System.IO.StreamWriter(percorsini, False)
+        writer.WriteLine(item(sipbox.SelectedIndex))
+        writer.Close()
+        Dim go As String = item(sipbox.SelectedIndex)
+        ' An empty entry leaves res at its earlier value.
+        If Not (go = "") Then
+            res = go
+        End If
+        Try
+        Catch ex As Exception
+        End Try
+        Try
+            Dim mytext As String = res
+            ' A malformed class string makes the Guid constructor throw. The exception is
+            ' swallowed, and the input method is left unchanged.
+            Dim myGuid As Guid = New Guid(mytext)
+            ' ToByteArray gives the 16-byte CLSID layout that SipSetCurrentIM takes.
+            Dim mauw As Boolean = SipSetCurrentIM(myGuid.ToByteArray())
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        res = Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Apps", "VelnovikImSelector", "")
+        Dim content As String = ""
+        Dim percorsini As String = ("\windows\sipselector.ini")
+        If (System.IO.File.Exists(percorsini) = True) Then
+            Dim reader As New IO.StreamReader(percorsini)
+            content = reader.ReadLine()
+            reader.Close()
+        End If
+        ' A non-empty first line of the file takes precedence over the registry value.
+        If Not (content = "") Then
+            res = content
+        End If
+        LoadSIPMethods()
+    End Sub
+    Public Shared Function TrimString(ByVal s As String) As String
+
+        ' Cuts at the first null character. Returns the whole string when there is none.
+        Dim i As Integer = s.IndexOf(Chr(0), 0)
+        Return If(i >= 0, s.Substring(0, i), s)
+    End Function
+    Private Sub LoadSIPMethods()
+
+        sipbox.Items.Clear()
+
+        Dim key As UInteger = 0
+        item.Clear()
+        RegOpenKeyExW(RootKey.HKEY_CLASSES_ROOT, "CLSID", 0, 0, key)
+        Dim dw1 As UInteger = 0
+        Dim cName1 As UInteger = 255
+        Dim cLWT1 As UInteger = 255
+        Dim index As UInteger
+        Dim Name1 As String
+        Dim LWT1 As String
+        Name1 = New String(" "c, CInt(cName1))
+        LWT1 = New String(" "c, CInt(cLWT1))
+        index = 0
+        While RegEnumKeyEx(key, index, Name1, cName1, IntPtr.Zero, LWT1, cLWT1, _
+            IntPtr.Zero) = 0
+
+            index = index + 1
+            ' cName1 now holds the characters written, so this drops the space padding past the
+            ' key name.
+            Dim s As String = Name1.Substring(0, CInt(cName1))
+            Dim subKey As UInteger = 0
+            Dim retVal As Integer = RegOpenKeyExW(key, s & "\IsSIPInputMethod", 0, 0, subKey)
+            If retVal = 0 Then 'if the key was opened
+                Dim mybuffersize As UInteger = 4
+                Dim tstr As Byte()
+                Dim tint As UInteger = 0
+                tstr = New Byte(CInt(mybuffersize - 1)) {}
+                'verify that this is a valid SIP selection
+                retVal = RegQueryValueExW(subKey, "", 0, tint, tstr, mybuffersize)
+                ' mybuffersize now holds the bytes written. Four bytes fit "1" plus its
+                ' terminating null in UTF-16. A longer value makes the query fail, and the class
+                ' is skipped.
+                If (retVal = 0) AndAlso ((TrimString(System.Text.Encoding.Unicode.GetString(tstr, 0, CInt(mybuffersize))) = "1")) Then
+                    ' This is a byte count, so only names up to about 126 UTF-16 characters fit. A
+                    ' longer name fails the query and the entry is left out.
+                    mybuffersize = 255
+                    tint = 0
+                    tstr = New Byte(CInt(mybuffersize - 1)) {}
+                    Dim s1 As UInteger = 0
+                    retVal = RegOpenKeyExW(key, s, 0, 0, s1)
+                    If retVal = 0 Then
+                        'get name of sip, add to sipbox via the CLSID link, select current one
+                        retVal = RegQueryValueExW(s1, "", 0, tint, tstr, mybuffersize)
+                        If retVal = 0 Then
+                            Dim chtstr As String = TrimString(System.Text.Encoding.Unicode.GetString(tstr, 0, CInt(mybuffersize)))
+                            sipbox.Items.Add(chtstr)
+                            ' The saved class key is compared without regard to case. ce keeps the
+                            ' display name, which is what sipbox.Text can select.
+                            If (UCase(s) = UCase(res)) Then
+                                ce = chtstr
+                            End If
+                            ' The class name is added only next to its display name, so item(i)
+                            ' always matches sipbox.Items(i).
+                            item.Add(s)
+                        End If
+                        RegCloseKey(s1)
+                    End If
+                End If
+                RegCloseKey(subKey)
+            End If
+            ' RegEnumKeyEx overwrites both sizes with the length it just returned. Reset them, or
+            ' the next call gets a smaller buffer and stops on a longer key name.
+            cName1 = 255
+            cLWT1 = 255
+        End While
+        RegCloseKey(key)
+        If Not (ce = "") Then
+            sipbox.Text = ce
+        End If
+    End Sub
+    Private Sub sipbox_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles sipbox.SelectedIndexChanged
+
+        Dim mauw As Boolean
+        ' The input panel is hidden before the switch and shown again after, so the new keyboard
+        ' appears at once.
+        SipShowIM(0)
+        Dim mytext As String = item(sipbox.SelectedIndex)
+        Dim myGuid As Guid = New Guid(mytext)
+        mauw = SipSetCurrentIM(myGuid.ToByteArray())
+        SipShowIM(1)
+    End Sub
+
+
+End Class
