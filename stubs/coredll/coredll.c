@@ -101,9 +101,10 @@ int RegEnumKeyEx(unsigned int hKey, unsigned int dwIndex, char *Name, unsigned i
 int RegQueryValueExW(unsigned int hKey, const char *lpValueName, unsigned int lpReserved, unsigned int *lpType,
                      unsigned char *lpData, unsigned int *lpcbData)
 {
-    static const char *entities[] = { "&amp;&", "&lt;<", "&gt;>", "&quot;\"", "&apos;'" };
+    static const struct { const char *entity; char character; } entities[] = {
+        { "&amp;", '&' }, { "&lt;", '<' }, { "&gt;", '>' }, { "&quot;", '"' }, { "&apos;", '\'' } };
     const char *dir = key_dir(hKey);
-    char path[4096], *xml, *text, *end, *read, *write, *in, *out, *utf16;
+    char path[4096], pattern[4096], *xml, *text, *end, *read, *write, *in, *out, *utf16;
     size_t in_left, out_left, needed;
     long size;
     int result = ERROR_FILE_NOT_FOUND, i;
@@ -120,14 +121,14 @@ int RegQueryValueExW(unsigned int hKey, const char *lpValueName, unsigned int lp
     xml = calloc(size + 1, 1);
     fread(xml, 1, size, file);
     fclose(file);
-    snprintf(path, sizeof path, "name=\"%s\"", lpValueName);
-    if ((text = strstr(xml, path)) && (text = strchr(text, '>')) && (end = strchr(++text, '<'))) {
+    snprintf(pattern, sizeof pattern, "name=\"%s\"", lpValueName);
+    if ((text = strstr(xml, pattern)) && (text = strchr(text, '>')) && (end = strchr(++text, '<'))) {
         *end = 0;
         for (read = write = text; *read; write++) {
-            for (i = 0; i < 5 && strncmp(read, entities[i], strlen(entities[i]) - 1); i++)
+            for (i = 0; i < 5 && strncmp(read, entities[i].entity, strlen(entities[i].entity)); i++)
                 ;
-            *write = i < 5 ? entities[i][strlen(entities[i]) - 1] : *read;
-            read += i < 5 ? strlen(entities[i]) - 1 : 1;
+            *write = i < 5 ? entities[i].character : *read;
+            read += i < 5 ? strlen(entities[i].entity) : 1;
         }
         *write = 0;
         in = text;
