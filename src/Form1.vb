@@ -69,12 +69,12 @@ Public Class Form1
     End Function
 
     'show/hide the SIP
-    Private Declare Function SipShowIM Lib "coredll.dll" Alias "SipShowIM" (ByVal i As Integer) As Integer
+    Private Declare Function SipShowIM Lib "coredll.dll" Alias "SipShowIM" (ByVal flags As Integer) As Integer
 
-    Dim ce As String = ""
-    Dim res As String = ""
+    Dim savedName As String = ""
+    Dim savedClsid As String = ""
     Private SIPList As ArrayList
-    Private item As New List(Of String)()
+    Private clsids As New List(Of String)()
     Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         ' Closing is refused until a keyboard is selected, because the index below is used to pick
         ' what gets saved.
@@ -86,7 +86,7 @@ Public Class Form1
         SipShowIM(0)
         ' The same class name goes to both the registry and the file, so either one can restore it
         ' on the next load.
-        Registry.SetValue("HKEY_LOCAL_MACHINE\Software\Apps", "VelnovikImSelector", item(sipbox.SelectedIndex), RegistryValueKind.String)
+        Registry.SetValue("HKEY_LOCAL_MACHINE\Software\Apps", "VelnovikImSelector", clsids(sipbox.SelectedIndex), RegistryValueKind.String)
         Dim percorsini As String = ("\windows\sipselector.ini")
         ' The attributes are cleared first, so a read-only file can still be deleted before it is
         ' rewritten.
@@ -100,18 +100,18 @@ Public Class Form1
         Catch ex As Exception
         End Try
         Dim writer As New System.IO.StreamWriter(percorsini, False)
-        writer.WriteLine(item(sipbox.SelectedIndex))
+        writer.WriteLine(clsids(sipbox.SelectedIndex))
         writer.Close()
-        Dim go As String = item(sipbox.SelectedIndex)
-        ' An empty entry leaves res at its earlier value.
-        If Not (go = "") Then
-            res = go
+        Dim chosenClsid As String = clsids(sipbox.SelectedIndex)
+        ' An empty entry leaves savedClsid at its earlier value.
+        If Not (chosenClsid = "") Then
+            savedClsid = chosenClsid
         End If
         Try
         Catch ex As Exception
         End Try
         Try
-            Dim mytext As String = res
+            Dim mytext As String = savedClsid
             ' A malformed class string makes the Guid constructor throw. The exception is
             ' swallowed, and the input method is left unchanged.
             Dim myGuid As Guid = New Guid(mytext)
@@ -122,7 +122,7 @@ Public Class Form1
     End Sub
 
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        res = Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Apps", "VelnovikImSelector", "")
+        savedClsid = Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Apps", "VelnovikImSelector", "")
         Dim content As String = ""
         Dim percorsini As String = ("\windows\sipselector.ini")
         If (System.IO.File.Exists(percorsini) = True) Then
@@ -132,7 +132,7 @@ Public Class Form1
         End If
         ' A non-empty first line of the file takes precedence over the registry value.
         If Not (content = "") Then
-            res = content
+            savedClsid = content
         End If
         LoadSIPMethods()
     End Sub
@@ -147,72 +147,72 @@ Public Class Form1
         sipbox.Items.Clear()
 
         Dim key As UInteger = 0
-        item.Clear()
+        clsids.Clear()
         RegOpenKeyExW(RootKey.HKEY_CLASSES_ROOT, "CLSID", 0, 0, key)
         Dim dw1 As UInteger = 0
-        Dim cName1 As UInteger = 255
-        Dim cLWT1 As UInteger = 255
+        Dim keyNameSize As UInteger = 255
+        Dim keyClassSize As UInteger = 255
         Dim index As UInteger
-        Dim Name1 As String
-        Dim LWT1 As String
-        Name1 = New String(" "c, CInt(cName1))
-        LWT1 = New String(" "c, CInt(cLWT1))
+        Dim keyName As String
+        Dim keyClass As String
+        keyName = New String(" "c, CInt(keyNameSize))
+        keyClass = New String(" "c, CInt(keyClassSize))
         index = 0
-        While RegEnumKeyEx(key, index, Name1, cName1, IntPtr.Zero, LWT1, cLWT1, _
+        While RegEnumKeyEx(key, index, keyName, keyNameSize, IntPtr.Zero, keyClass, keyClassSize, _
             IntPtr.Zero) = 0
 
             index = index + 1
-            ' cName1 now holds the characters written, so this drops the space padding past the
+            ' keyNameSize now holds the characters written, so this drops the space padding past the
             ' key name.
-            Dim s As String = Name1.Substring(0, CInt(cName1))
+            Dim clsid As String = keyName.Substring(0, CInt(keyNameSize))
             Dim subKey As UInteger = 0
-            Dim retVal As Integer = RegOpenKeyExW(key, s & "\IsSIPInputMethod", 0, 0, subKey)
+            Dim retVal As Integer = RegOpenKeyExW(key, clsid & "\IsSIPInputMethod", 0, 0, subKey)
             If retVal = 0 Then 'if the key was opened
-                Dim mybuffersize As UInteger = 4
-                Dim tstr As Byte()
-                Dim tint As UInteger = 0
-                tstr = New Byte(CInt(mybuffersize - 1)) {}
+                Dim dataSize As UInteger = 4
+                Dim data As Byte()
+                Dim dataType As UInteger = 0
+                data = New Byte(CInt(dataSize - 1)) {}
                 'verify that this is a valid SIP selection
-                retVal = RegQueryValueExW(subKey, "", 0, tint, tstr, mybuffersize)
-                ' mybuffersize now holds the bytes written. Four bytes fit "1" plus its
+                retVal = RegQueryValueExW(subKey, "", 0, dataType, data, dataSize)
+                ' dataSize now holds the bytes written. Four bytes fit "1" plus its
                 ' terminating null in UTF-16. A longer value makes the query fail, and the class
                 ' is skipped.
-                If (retVal = 0) AndAlso ((TrimString(System.Text.Encoding.Unicode.GetString(tstr, 0, CInt(mybuffersize))) = "1")) Then
+                If (retVal = 0) AndAlso ((TrimString(System.Text.Encoding.Unicode.GetString(data, 0, CInt(dataSize))) = "1")) Then
                     ' This is a byte count, so only names up to about 126 UTF-16 characters fit. A
                     ' longer name fails the query and the entry is left out.
-                    mybuffersize = 255
-                    tint = 0
-                    tstr = New Byte(CInt(mybuffersize - 1)) {}
-                    Dim s1 As UInteger = 0
-                    retVal = RegOpenKeyExW(key, s, 0, 0, s1)
+                    dataSize = 255
+                    dataType = 0
+                    data = New Byte(CInt(dataSize - 1)) {}
+                    Dim clsidKey As UInteger = 0
+                    retVal = RegOpenKeyExW(key, clsid, 0, 0, clsidKey)
                     If retVal = 0 Then
                         'get name of sip, add to sipbox via the CLSID link, select current one
-                        retVal = RegQueryValueExW(s1, "", 0, tint, tstr, mybuffersize)
+                        retVal = RegQueryValueExW(clsidKey, "", 0, dataType, data, dataSize)
                         If retVal = 0 Then
-                            Dim chtstr As String = TrimString(System.Text.Encoding.Unicode.GetString(tstr, 0, CInt(mybuffersize)))
-                            sipbox.Items.Add(chtstr)
-                            ' The saved class key is compared without regard to case. ce keeps the
+                            Dim displayName As String = TrimString(System.Text.Encoding.Unicode.GetString(data, 0, CInt(dataSize)))
+                            sipbox.Items.Add(displayName)
+                            ' The saved class key is compared without regard to case. savedName keeps the
                             ' display name, which is what sipbox.Text can select.
-                            If (UCase(s) = UCase(res)) Then
-                                ce = chtstr
+                            If (UCase(clsid) = UCase(savedClsid)) Then
+                                savedName = displayName
                             End If
-                            ' The class name is added only next to its display name, so item(i)
+                            ' The class name is added only next to its display name, so clsids(i)
                             ' always matches sipbox.Items(i).
-                            item.Add(s)
+                            clsids.Add(clsid)
                         End If
-                        RegCloseKey(s1)
+                        RegCloseKey(clsidKey)
                     End If
                 End If
                 RegCloseKey(subKey)
             End If
             ' RegEnumKeyEx overwrites both sizes with the length it just returned. Reset them, or
             ' the next call gets a smaller buffer and stops on a longer key name.
-            cName1 = 255
-            cLWT1 = 255
+            keyNameSize = 255
+            keyClassSize = 255
         End While
         RegCloseKey(key)
-        If Not (ce = "") Then
-            sipbox.Text = ce
+        If Not (savedName = "") Then
+            sipbox.Text = savedName
         End If
     End Sub
     Private Sub sipbox_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles sipbox.SelectedIndexChanged
@@ -221,7 +221,7 @@ Public Class Form1
         ' The input panel is hidden before the switch and shown again after, so the new keyboard
         ' appears at once.
         SipShowIM(0)
-        Dim mytext As String = item(sipbox.SelectedIndex)
+        Dim mytext As String = clsids(sipbox.SelectedIndex)
         Dim myGuid As Guid = New Guid(mytext)
         mauw = SipSetCurrentIM(myGuid.ToByteArray())
         SipShowIM(1)
