@@ -108,15 +108,11 @@ Public Class Form1
             savedClsid = chosenClsid
         End If
         Try
-        Catch ex As Exception
-        End Try
-        Try
-            Dim mytext As String = savedClsid
             ' A malformed class string makes the Guid constructor throw. The exception is
             ' swallowed, and the input method is left unchanged.
-            Dim myGuid As Guid = New Guid(mytext)
+            Dim myGuid As Guid = New Guid(savedClsid)
             ' ToByteArray gives the 16-byte CLSID layout that SipSetCurrentIM takes.
-            Dim mauw As Boolean = SipSetCurrentIM(myGuid.ToByteArray())
+            SipSetCurrentIM(myGuid.ToByteArray())
         Catch ex As Exception
         End Try
     End Sub
@@ -149,7 +145,6 @@ Public Class Form1
         Dim key As UInteger = 0
         clsids.Clear()
         RegOpenKeyExW(RootKey.HKEY_CLASSES_ROOT, "CLSID", 0, 0, key)
-        Dim dw1 As UInteger = 0
         Dim keyNameSize As UInteger = 255
         Dim keyClassSize As UInteger = 255
         Dim index As UInteger
@@ -217,13 +212,11 @@ Public Class Form1
     End Sub
     Private Sub sipbox_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles sipbox.SelectedIndexChanged
 
-        Dim mauw As Boolean
         ' The input panel is hidden before the switch and shown again after, so the new keyboard
         ' appears at once.
         SipShowIM(0)
-        Dim mytext As String = clsids(sipbox.SelectedIndex)
-        Dim myGuid As Guid = New Guid(mytext)
-        mauw = SipSetCurrentIM(myGuid.ToByteArray())
+        Dim myGuid As Guid = New Guid(clsids(sipbox.SelectedIndex))
+        SipSetCurrentIM(myGuid.ToByteArray())
         SipShowIM(1)
     End Sub
 
