@@ -78,7 +78,7 @@ Public Class Form1
     Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         ' Closing is refused until a keyboard is selected, because the index below is used to pick
         ' what gets saved.
-        If ((sipbox.Text = "")) Then
+        If (sipbox.Text = "") Then
             MsgBox("Selezionare prima una Tastiera!")
             e.Cancel = True
             Return
@@ -87,7 +87,7 @@ Public Class Form1
         ' The same class name goes to both the registry and the file, so either one can restore it
         ' on the next load.
         Registry.SetValue("HKEY_LOCAL_MACHINE\Software\Apps", "VelnovikImSelector", clsids(sipbox.SelectedIndex), RegistryValueKind.String)
-        Dim percorsini As String = ("\windows\sipselector.ini")
+        Dim percorsini As String = "\windows\sipselector.ini"
         ' The attributes are cleared first, so a read-only file can still be deleted before it is
         ' rewritten.
         If (System.IO.File.Exists(percorsini) = True) Then
@@ -120,7 +120,7 @@ Public Class Form1
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         savedClsid = Registry.GetValue("HKEY_LOCAL_MACHINE\Software\Apps", "VelnovikImSelector", "")
         Dim content As String = ""
-        Dim percorsini As String = ("\windows\sipselector.ini")
+        Dim percorsini As String = "\windows\sipselector.ini"
         If (System.IO.File.Exists(percorsini) = True) Then
             Dim reader As New IO.StreamReader(percorsini)
             content = reader.ReadLine()
@@ -165,18 +165,18 @@ Public Class Form1
             If retVal = 0 Then 'if the key was opened
                 Dim dataSize As UInteger = 4
                 Dim data As Byte()
-                Dim dataType As UInteger = 0
+                Dim dataType As UInteger = REG_NONE
                 data = New Byte(CInt(dataSize - 1)) {}
                 'verify that this is a valid SIP selection
                 retVal = RegQueryValueExW(subKey, "", 0, dataType, data, dataSize)
                 ' dataSize now holds the bytes written. Four bytes fit "1" plus its
                 ' terminating null in UTF-16. A longer value makes the query fail, and the class
                 ' is skipped.
-                If (retVal = 0) AndAlso ((TrimString(System.Text.Encoding.Unicode.GetString(data, 0, CInt(dataSize))) = "1")) Then
+                If (retVal = 0) AndAlso (TrimString(System.Text.Encoding.Unicode.GetString(data, 0, CInt(dataSize))) = "1") Then
                     ' This is a byte count, so only names up to about 126 UTF-16 characters fit. A
                     ' longer name fails the query and the entry is left out.
                     dataSize = 255
-                    dataType = 0
+                    dataType = REG_NONE
                     data = New Byte(CInt(dataSize - 1)) {}
                     Dim clsidKey As UInteger = 0
                     retVal = RegOpenKeyExW(key, clsid, 0, 0, clsidKey)
