@@ -157,8 +157,8 @@ Public Class Form1
             IntPtr.Zero) = 0
 
             index = index + 1
-            ' keyNameSize now holds the characters written, so this drops the space padding past the
-            ' key name.
+            ' keyNameSize now holds the characters written, so this drops the space padding past
+            ' the key name.
             Dim clsid As String = keyName.Substring(0, CInt(keyNameSize))
             Dim subKey As UInteger = 0
             Dim retVal As Integer = RegOpenKeyExW(key, clsid & "\IsSIPInputMethod", 0, 0, subKey)
@@ -186,8 +186,8 @@ Public Class Form1
                         If retVal = 0 Then
                             Dim displayName As String = TrimString(System.Text.Encoding.Unicode.GetString(data, 0, CInt(dataSize)))
                             sipbox.Items.Add(displayName)
-                            ' The saved class key is compared without regard to case. savedName keeps the
-                            ' display name, which is what sipbox.Text can select.
+                            ' The saved class key is compared without regard to case. savedName keeps
+                            ' the display name, which is what sipbox.Text can select.
                             If (UCase(clsid) = UCase(savedClsid)) Then
                                 savedName = displayName
                             End If
