@@ -152,10 +152,10 @@ int RegQueryValueExW(unsigned int hKey, const char *lpValueName, unsigned int lp
     return result;
 }
 
-int SipShowIM(int i)
+int SipShowIM(int flags)
 {
-    panel_shown = i;
-    fprintf(stderr, "SipShowIM %d\n", i);
+    panel_shown = flags;
+    fprintf(stderr, "SipShowIM %d\n", flags);
     return 1;
 }
 
